@@ -4,7 +4,7 @@ Imports System.Drawing.Drawing2D
 Imports System.Text
 
 Public Class Form2
-    Private Const connStr As String = "server=203.0.113.10;database=your_database;user=your_user;password=your_password;charset=utf8mb4"
+    Private ReadOnly connStr As String = ConfigurationManager.ConnectionStrings("anquanDb").ConnectionString
     Private WithEvents txtUser As TextBox
     Private WithEvents txtPwd As TextBox
     Private WithEvents btnLogin As Button

@@ -9,7 +9,7 @@ Imports System.Threading
 
 Public Class Form3
 
-    Private Const connStr As String = "server=203.0.113.10;database=anquanziliaodown2028;user=app_user;password=YOUR_DB_PASSWORD;charset=utf8mb4"
+    Private ReadOnly connStr As String = ConfigurationManager.ConnectionStrings("anquanDb").ConnectionString
     Public Property RegisteredUserName As String = ""
 
     Private WithEvents txtUser, txtPwd, txtPwdConfirm, txtEmail As TextBox
@@ -74,7 +74,7 @@ Public Class Form3
             For Each svc In ipServices
                 Try
                     Dim cts As New CancellationTokenSource(3000)
-                    Dim ipStr As String = client.GetStringAsync(svc, cts.Token).GetAwaiter.GetResult()
+                    Dim ipStr As String = client.GetAsync(svc, cts.Token).GetAwaiter.GetResult().EnsureSuccessStatusCode().Content.ReadAsStringAsync().GetAwaiter.GetResult()
                     Dim ip As String = ipStr.Trim()
                     If Not String.IsNullOrEmpty(ip) AndAlso ip.Length > 7 AndAlso ip <> "::1" Then
                         Return ip

@@ -12,10 +12,10 @@ Public Class Form4
     Private Const INI_KEY_FOLDER As String = "SelectFolder"
 
     ' ==== 数据库连接字符串 ====
-    Private Const connStr As String = "server=203.0.113.10;database=anquanziliaodown2028;user=YOUR_DB_USER;password=YOUR_DB_PASSWORD;charset=utf8mb4"
+    Private ReadOnly connStr As String = ConfigurationManager.ConnectionStrings("anquanDb").ConnectionString
 
     ' ==== 支付接口地址 ====
-    Private Const PayApiUrl As String = "https://pay.example/create_order.php"
+    Private ReadOnly PayApiUrl As String = ConfigurationManager.AppSettings("PayApiUrl")
 
     ' ==== 必须登录后传入用户名 ====
     Public Property LoginUserName As String = ""

@@ -18,7 +18,7 @@ Partial Public Class frmPayQr
 
    Private Async Sub frmPayQr_Load(sender As Object, e As EventArgs) Handles MyBase.Load
        Me.Text = "会员充值 - 扫码支付"
-       Dim connstr As String = "server=203.0.113.10;database=anquanziliaodown2028;user=app_user;password=<DB_PASSWORD>;charset=utf8mb4"
+       Dim connstr As String = ConfigurationManager.ConnectionStrings("anquanDb").ConnectionString
        Try
            Using conn As New MySqlConnection(connstr)
                conn.Open()

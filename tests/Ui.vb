@@ -8,35 +8,58 @@ Imports MySql.Data.MySqlClient
 
 ' Drives the program's forms inside one message loop, as a user would, and answers its message boxes.
 Public Module Ui
-    ' Runs the script on a UI thread; with startProgram the loop is the program's own start (Form2.Main).
-    Public Sub Run(script As Func(Of Task), Optional startProgram As Boolean = False)
-        Dim failure As Exception = Nothing
+    ' Mono's Windows Forms serves one GUI thread a process, so every test's forms live on this one.
+    Private ReadOnly uiThread As Control = StartUiThread()
+
+    Private Function StartUiThread() As Control
+        Dim marshal As Control = Nothing
+        Dim ready As New ManualResetEventSlim()
         Dim thread As New Thread(
             Sub()
-                Dim starter As New System.Windows.Forms.Timer With {.Interval = 100}
-                AddHandler starter.Tick,
-                    Async Sub()
-                        starter.Stop()
-                        Try
-                            Await script()
-                        Catch ex As Exception
-                            failure = ex
-                        End Try
-                        For Each f As Form In Application.OpenForms.Cast(Of Form)().Reverse().ToList()
-                            f.Close()
-                        Next
-                        Application.ExitThread()
-                    End Sub
-                starter.Start()
-                If startProgram Then
-                    GetType(Form2).Assembly.EntryPoint.Invoke(Nothing, Nothing)
-                Else
+                marshal = New Control()
+                marshal.CreateControl()
+                ready.Set()
+                Do ' the main window's Application.Exit ends a loop: start the next one
                     Application.Run()
-                End If
-            End Sub)
+                Loop
+            End Sub) With {.IsBackground = True}
         thread.SetApartmentState(ApartmentState.STA)
         thread.Start()
-        Assert.True(thread.Join(TimeSpan.FromMinutes(2)), "the UI script did not finish")
+        ready.Wait()
+        Return marshal
+    End Function
+
+    ' Runs the script on the UI thread; with startProgram, inside the program's own start (Form2.Main).
+    Public Sub Run(script As Func(Of Task), Optional startProgram As Boolean = False)
+        Dim failure As Exception = Nothing
+        Dim finished As New ManualResetEventSlim()
+        Dim runScript As Action =
+            Async Sub()
+                Try
+                    Await script()
+                Catch ex As Exception
+                    failure = ex
+                End Try
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().Reverse().ToList()
+                    If Not f.IsDisposed Then f.Close()
+                Next
+                finished.Set()
+            End Sub
+        uiThread.BeginInvoke(New Action(
+            Sub()
+                If Not startProgram Then
+                    runScript()
+                    Return
+                End If
+                Dim starter As New System.Windows.Forms.Timer With {.Interval = 100}
+                AddHandler starter.Tick, Sub()
+                                             starter.Stop()
+                                             runScript()
+                                         End Sub
+                starter.Start()
+                GetType(Form2).Assembly.EntryPoint.Invoke(Nothing, Nothing)
+            End Sub))
+        Assert.True(finished.Wait(TimeSpan.FromMinutes(2)), "the UI script did not finish")
         If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
     End Sub
 
@@ -85,6 +108,11 @@ Public Module Ui
     Public Sub Raise(control As Control, method As String, e As EventArgs)
         GetType(Control).GetMethod(method, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {e})
     End Sub
+
+    ' What the field holds for the program: nothing while it shows its placeholder.
+    Public Function RealText(box As TextBox) As String
+        Return If(CStr(box.Tag) = "placeholder", "", box.Text)
+    End Function
 
     ' A control or value that the form keeps to itself.
     Public Function Member(Of T)(owner As Object, name As String) As T

@@ -66,8 +66,24 @@ static int key_is(char *line, const char *key, char **value)
     return same;
 }
 
-int GetPrivateProfileString(const char *section, const char *name, const char *def,
-                            wchar16 *ret, int size, const char *path)
+/* Mono gives each string argument of a VB Declare back to the caller after the call, reading as many
+   bytes as the string has UTF-16 units; text beyond ASCII would end there in a cut UTF-8 sequence and
+   throw. The arguments are the callers' own copies, not read again: each is left as the whole
+   characters that fit in that many bytes, padded with spaces. */
+static void fit_for_copy_back(char *s)
+{
+    size_t units = 0, fit = 0, i, len = strlen(s);
+    for (i = 0; i < len; i++)
+        if (((unsigned char)s[i] & 0xC0) != 0x80) units += (unsigned char)s[i] >= 0xF0 ? 2 : 1;
+    for (i = 0; i <= len; i++)
+        if (i == len || ((unsigned char)s[i] & 0xC0) != 0x80) {
+            if (i > units) break;
+            fit = i;
+        }
+    memset(s + fit, ' ', units - fit);
+}
+
+int GetPrivateProfileString(char *section, char *name, char *def, wchar16 *ret, int size, char *path)
 {
     if (size <= 0) return 0;
     char *data = read_file(path), *line, *save, *sec, *value;
@@ -82,10 +98,11 @@ int GetPrivateProfileString(const char *section, const char *name, const char *d
     size_t bytes = convert("UTF-8", "UTF-16LE", found, strlen(found), (char *)ret, (size - 1) * 2);
     ret[bytes / 2] = 0;
     free(data);
+    fit_for_copy_back(section); fit_for_copy_back(name); fit_for_copy_back(def); fit_for_copy_back(path);
     return (int)(bytes / 2);
 }
 
-int WritePrivateProfileString(const char *section, const char *name, const char *value, const char *path)
+int WritePrivateProfileString(char *section, char *name, char *value, char *path)
 {
     if (!section || !name || !value) return 0;
     char *data = read_file(path), *line, *save, *sec, *old;
@@ -111,5 +128,6 @@ int WritePrivateProfileString(const char *section, const char *name, const char 
     int ok = f && fputs(out, f) >= 0;
     if (f) fclose(f);
     free(data); free(out);
+    fit_for_copy_back(section); fit_for_copy_back(name); fit_for_copy_back(value); fit_for_copy_back(path);
     return ok;
 }

@@ -16,7 +16,7 @@ Public Class StartTests
                        Dim settings As Form4 = Await Ui.WaitForm(Of Form4)()
                        Assert.Equal("t_start", settings.LoginUserName)
                        settings.Close()
-                       Await Ui.Until(Function() Ui.Open(Of Form4)() Is Nothing, "the settings centre to close")
+                       Await Ui.Until(Function() settings.IsDisposed, "the main window to be back from the settings centre")
                        main.Close()
                        Assert.Empty(Application.OpenForms)
                    End Function, startProgram:=True)

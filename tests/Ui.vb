@@ -40,10 +40,13 @@ Public Module Ui
                 Catch ex As Exception
                     failure = ex
                 End Try
-                For Each f As Form In Application.OpenForms.Cast(Of Form)().Reverse().ToList()
-                    If Not f.IsDisposed Then f.Close()
-                Next
-                finished.Set()
+                Try
+                    For Each f As Form In Application.OpenForms.Cast(Of Form)().Reverse().ToList()
+                        If Not f.IsDisposed Then f.Close()
+                    Next
+                Finally
+                    finished.Set()
+                End Try
             End Sub
         uiThread.BeginInvoke(New Action(
             Sub()
@@ -66,7 +69,7 @@ Public Module Ui
     Public Async Function Until(condition As Func(Of Boolean), what As String) As Task
         Dim deadline As Date = Date.Now.AddSeconds(20)
         While Not condition()
-            If Date.Now > deadline Then Throw New TimeoutException("waited in vain for " & what)
+            If Date.Now > deadline Then Throw New TimeoutException($"waited in vain for {what}; open: {String.Join(", ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.Name))}")
             Await Task.Delay(20)
         End While
     End Function
@@ -89,7 +92,8 @@ Public Module Ui
                     End Function, "a message box")
         Dim text As String = CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
         box.Close()
-        Await Task.Delay(50)
+        Await Until(Function() Not Application.OpenForms.Cast(Of Form)().Contains(box), "the message box to close")
+        Await Task.Delay(50) ' the code after MessageBox.Show runs on
         Return text
     End Function
 

@@ -8,7 +8,8 @@ Imports MySql.Data.MySqlClient
 
 ' Drives the program's forms inside one message loop, as a user would, and answers its message boxes.
 Public Module Ui
-    ' Mono's Windows Forms serves one GUI thread a process, so every test's forms live on this one.
+    ' Mono's Windows Forms serves one GUI thread a process (tests/run starts one process a test): the forms
+    ' live on this thread, whose loop starts anew when the main window's Application.Exit ends it.
     Private ReadOnly uiThread As Control = StartUiThread()
 
     Private Function StartUiThread() As Control

@@ -235,6 +235,8 @@ Public Class Form2
                     MessageBox.Show($"注册成功！欢迎 {regUserName}，请登录。", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
                     txtUser.Text = regUserName
+                    txtUser.ForeColor = Color.Black
+                    txtUser.Tag = ""
                     txtPwd.Clear()
                     txtPwd.UseSystemPasswordChar = False
                     txtPwd.Text = "请输入密码"

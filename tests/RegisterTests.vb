@@ -24,6 +24,7 @@ Public Class RegisterTests
             Ui.Run(Async Function()
                        Dim login As New Form2()
                        login.Show()
+                       Ui.Raise(Ui.Member(Of TextBox)(login, "txtUser"), "OnLeave", EventArgs.Empty) ' the click takes the focus
                        Ui.Click(Ui.Member(Of Button)(login, "btnRegister"))
                        Dim form As Form3 = Await Ui.WaitForm(Of Form3)()
                        Fill(form, "t_reg", "Safe#2028", "Safe#2028", "t_reg@test.cn")

@@ -286,6 +286,7 @@ Public Class Form2
 
         Dim secSecurePwd As String = GetMD5Hash(pwd)
         Dim isLoginSuccess As Boolean = False
+        Dim loginError As Exception = Nothing
 
         btnLogin.Enabled = False
         btnLogin.Text = "登录中..."
@@ -302,6 +303,7 @@ Public Class Form2
                                                         End Using
                                                     End Using
                                                 Catch ex As Exception
+                                                    loginError = ex
                                                     Return False
                                                 End Try
                                             End Function)
@@ -309,6 +311,11 @@ Public Class Form2
             btnLogin.Enabled = True
             btnLogin.Text = "登  录"
         End Try
+
+        If loginError IsNot Nothing Then
+            MessageBox.Show("数据库操作异常：" & loginError.Message, "数据库错误", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
+        End If
 
         If isLoginSuccess Then
             Dim mainForm As New Form1(userName)

@@ -73,10 +73,12 @@ Public Class Form3
             client.Timeout = TimeSpan.FromSeconds(3)
             For Each svc In ipServices
                 Try
-                    Dim cts As New CancellationTokenSource(3000)
-                    Dim ipStr As String = client.GetAsync(svc, cts.Token).GetAwaiter.GetResult().EnsureSuccessStatusCode().Content.ReadAsStringAsync().GetAwaiter.GetResult()
+                    Dim ipStr As String
+                    Using cts As New CancellationTokenSource(3000)
+                        ipStr = client.GetAsync(svc, cts.Token).GetAwaiter.GetResult().EnsureSuccessStatusCode().Content.ReadAsStringAsync().GetAwaiter.GetResult()
+                    End Using
                     Dim ip As String = ipStr.Trim()
-                    If Not String.IsNullOrEmpty(ip) AndAlso ip.Length > 7 AndAlso ip <> "::1" Then
+                    If Not String.IsNullOrEmpty(ip) AndAlso ip.Length >= 7 AndAlso ip <> "::1" Then
                         Return ip
                     End If
                 Catch ex As Exception
@@ -399,39 +401,44 @@ Public Class Form3
             MessageBox.Show("无法获取您的网络地址，请检查网络连接后重试。", "IP获取失败", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Exit Sub
         End If
-        If CheckIPExist(regIP) Then
-            MessageBox.Show("你已注册过账号，请勿恶意注册！", "注册限制", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Try
+            If CheckIPExist(regIP) Then
+                MessageBox.Show("你已注册过账号，请勿恶意注册！", "注册限制", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Exit Sub
+            End If
+            If CheckEmailExist(regEmail) Then
+                MessageBox.Show("该邮箱已被其他账号使用，请更换邮箱！", "注册限制", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                txtEmail.Clear()
+                ResetPlaceholder(txtEmail, "电子邮箱")
+                txtEmail.Focus()
+                Exit Sub
+            End If
+            If regPwd <> regPwdConfirm Then
+                MessageBox.Show("两次输入的密码不一致，请重新输入！", "提示", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                ResetPasswordField(txtPwd, "密码（至少6位）")
+                ResetPasswordField(txtPwdConfirm, "确认密码")
+                txtPwd.Focus()
+                Exit Sub
+            End If
+            Dim weakPwdList As New List(Of String) From {"123456", "666666", "888888", "000000", "111111", "123123", "654321", "abc123"}
+            If weakPwdList.Contains(regPwd) OrElse regPwd.Length < 6 Then
+                MessageBox.Show("密码禁止使用简单弱密码，长度至少6位！", "密码校验失败", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                ResetPasswordField(txtPwd, "密码（至少6位）")
+                ResetPasswordField(txtPwdConfirm, "确认密码")
+                txtPwd.Focus()
+                Exit Sub
+            End If
+            If CheckUserNameExist(regUser) Then
+                MessageBox.Show("该用户名已被注册，请更换用户名！", "重复注册", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                txtUser.Clear()
+                ResetPlaceholder(txtUser, "用户名")
+                txtUser.Focus()
+                Exit Sub
+            End If
+        Catch ex As Exception
+            MessageBox.Show("数据库操作异常：" & ex.Message, "数据库错误", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
-        End If
-        If CheckEmailExist(regEmail) Then
-            MessageBox.Show("该邮箱已被其他账号使用，请更换邮箱！", "注册限制", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            txtEmail.Clear()
-            ResetPlaceholder(txtEmail, "电子邮箱")
-            txtEmail.Focus()
-            Exit Sub
-        End If
-        If regPwd <> regPwdConfirm Then
-            MessageBox.Show("两次输入的密码不一致，请重新输入！", "提示", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            ResetPasswordField(txtPwd, "密码（至少6位）")
-            ResetPasswordField(txtPwdConfirm, "确认密码")
-            txtPwd.Focus()
-            Exit Sub
-        End If
-        Dim weakPwdList As New List(Of String) From {"123456", "666666", "888888", "000000", "111111", "123123", "654321", "abc123"}
-        If weakPwdList.Contains(regPwd) OrElse regPwd.Length < 6 Then
-            MessageBox.Show("密码禁止使用简单弱密码，长度至少6位！", "密码校验失败", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            ResetPasswordField(txtPwd, "密码（至少6位）")
-            ResetPasswordField(txtPwdConfirm, "确认密码")
-            txtPwd.Focus()
-            Exit Sub
-        End If
-        If CheckUserNameExist(regUser) Then
-            MessageBox.Show("该用户名已被注册，请更换用户名！", "重复注册", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            txtUser.Clear()
-            ResetPlaceholder(txtUser, "用户名")
-            txtUser.Focus()
-            Exit Sub
-        End If
+        End Try
         md5Pwd = GetMD5Hash(regPwd)
         If InsertUser(regUser, md5Pwd, regEmail, regIP) Then
             MessageBox.Show("注册成功！即将跳转登录页面", "成功", MessageBoxButtons.OK, MessageBoxIcon.Information)

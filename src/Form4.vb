@@ -399,6 +399,7 @@ Public Class Form4
                     RefreshUserVipLabel()
                     MessageBox.Show("会员升级成功，有效期已延长一年！", "恭喜", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 End If
+                qrForm.Dispose()
             End Using
         Catch ex As Exception
             MessageBox.Show($"发起支付异常：{ex.Message}", "网络错误", MessageBoxButtons.OK, MessageBoxIcon.Error)

@@ -9,6 +9,7 @@ Partial Class frmPayQr
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            If disposing Then http.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try

@@ -42,6 +42,11 @@ Public Class LoginTests
                        Assert.Equal("用户名或密码错误！", Await Ui.Message())
                        Assert.Equal("请输入密码", Field(login, "txtPwd").Text)
                        Assert.Equal("placeholder", Field(login, "txtPwd").Tag)
+
+                       Ui.Unreachable(login)
+                       Ui.Type(Field(login, "txtPwd"), "Login#2028")
+                       Ui.Click(loginButton)
+                       Assert.StartsWith("数据库操作异常：", Await Ui.Message())
                        Assert.Null(Ui.Open(Of Form1)())
                    End Function)
         Finally

@@ -95,6 +95,11 @@ Public Class RegisterTests
                        Fill(form, "t_reg_ip", "Safe#2028", "Safe#2028", "t_reg_new@test.cn")
                        Assert.Equal("该用户名已被注册，请更换用户名！", Await Submit(form))
                        Assert.Equal("", Ui.RealText(Ui.Member(Of TextBox)(form, "txtUser")))
+
+                       Ui.Unreachable(form)
+                       Fill(form, "t_reg_new", "Safe#2028", "Safe#2028", "t_reg_new@test.cn")
+                       Assert.StartsWith("数据库操作异常：", Await Submit(form))
+                       Assert.True(form.Visible)
                        Assert.Equal(1L, Db.Scalar("SELECT COUNT(*) FROM yonghu WHERE name LIKE 't\_reg%'"))
                    End Function)
         Finally

@@ -119,6 +119,11 @@ Public Module Ui
         Return If(CStr(box.Tag) = "placeholder", "", box.Text)
     End Function
 
+    ' Points the form's connection string at a port where no database answers.
+    Public Sub Unreachable(form As Form)
+        form.GetType().GetField("connStr", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(form, "server=127.0.0.1;port=1;database=anquanziliaodown2028;user=anquan_app")
+    End Sub
+
     ' A control or value that the form keeps to itself.
     Public Function Member(Of T)(owner As Object, name As String) As T
         Const flags As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance

@@ -27,7 +27,7 @@ Public Class Form2
 
     Private Sub Form2_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         For Each ctrl As Control In Me.Controls.OfType(Of Control)().ToList()
-            If Not (ctrl.Name <> "TextBox1" AndAlso ctrl.Name <> "TextBox2" AndAlso ctrl.Name <> "Button1") OrElse ctrl.Name = "Button2" Then
+            If ctrl.Name = "TextBox1" OrElse ctrl.Name = "TextBox2" OrElse ctrl.Name = "Button1" OrElse ctrl.Name = "Button2" Then
                 Me.Controls.Remove(ctrl)
                 ctrl.Dispose()
             End If
@@ -87,12 +87,12 @@ Public Class Form2
         btnRegister = CreateButton("注  册", New Point(40, 310), Color.White, Color.FromArgb(24, 144, 255))
         Me.Controls.Add(btnRegister)
 
-        Dim tip As New Label With {
+        Dim line As New Label With {
             .BorderStyle = BorderStyle.Fixed3D,
             .Size = New Size(280, 2),
             .Location = New Point(50, 380)
         }
-        Me.Controls.Add(tip)
+        Me.Controls.Add(line)
 
         txtUser.Focus()
     End Sub
@@ -284,7 +284,7 @@ Public Class Form2
             Return
         End If
 
-        Dim secSecurePwd As String = GetMD5Hash(pwd)
+        Dim md5Pwd As String = GetMD5Hash(pwd)
         Dim isLoginSuccess As Boolean = False
         Dim loginError As Exception = Nothing
 
@@ -297,7 +297,7 @@ Public Class Form2
                                                         Dim sql As String = "SELECT COUNT(*) FROM yonghu WHERE name=@name AND password=@pwd"
                                                         Using cmd As New MySqlCommand(sql, conn)
                                                             cmd.Parameters.AddWithValue("@name", userName)
-                                                            cmd.Parameters.AddWithValue("@pwd", secSecurePwd)
+                                                            cmd.Parameters.AddWithValue("@pwd", md5Pwd)
                                                             conn.Open()
                                                             Return CInt(cmd.ExecuteScalar()) > 0
                                                         End Using

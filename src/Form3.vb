@@ -22,8 +22,7 @@ Public Class Form3
     ' 加密、查重、插入、IP获取、邮箱查重逻辑
     Private Function GetMD5Hash(inputStr As String) As String
         Using md5Hash As MD5 = MD5.Create()
-            Dim arrInput() As Byte = Encoding.UTF8.GetBytes(inputStr)
-            Dim arrHash() As Byte = md5Hash.ComputeHash(arrInput)
+            Dim arrHash() As Byte = md5Hash.ComputeHash(Encoding.UTF8.GetBytes(inputStr))
             Dim sb As New StringBuilder()
             For Each t As Byte In arrHash
                 sb.Append(t.ToString("x2"))

@@ -244,17 +244,17 @@ Public Class Form4
         With e.Graphics
             .SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
             Using fillBrush As New SolidBrush(pnl.BackColor)
-                Using radius As New Drawing2D.GraphicsPath()
+                Using borderPath As New Drawing2D.GraphicsPath()
                     Dim rect = New Rectangle(0, 0, pnl.Width - 1, pnl.Height - 1)
                     Dim r = 8
-                    radius.AddArc(rect.X, rect.Y, r * 2, r * 2, 180, 90)
-                    radius.AddArc(rect.X + rect.Width - r * 2, rect.Y, r * 2, r * 2, 270, 90)
-                    radius.AddArc(rect.X + rect.Width - r * 2, rect.Y + rect.Height - r * 2, r * 2, r * 2, 0, 90)
-                    radius.AddArc(rect.X, rect.Y + rect.Height - r * 2, r * 2, r * 2, 90, 90)
-                    radius.CloseFigure()
-                    .FillPath(fillBrush, radius)
+                    borderPath.AddArc(rect.X, rect.Y, r * 2, r * 2, 180, 90)
+                    borderPath.AddArc(rect.X + rect.Width - r * 2, rect.Y, r * 2, r * 2, 270, 90)
+                    borderPath.AddArc(rect.X + rect.Width - r * 2, rect.Y + rect.Height - r * 2, r * 2, r * 2, 0, 90)
+                    borderPath.AddArc(rect.X, rect.Y + rect.Height - r * 2, r * 2, r * 2, 90, 90)
+                    borderPath.CloseFigure()
+                    .FillPath(fillBrush, borderPath)
                     Using borderPen As New Pen(Color.FromArgb(210, 210, 210), 1)
-                        .DrawPath(borderPen, radius)
+                        .DrawPath(borderPen, borderPath)
                     End Using
                 End Using
             End Using

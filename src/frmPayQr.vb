@@ -54,8 +54,8 @@ Partial Public Class frmPayQr
 
        Try
            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-           Dim parsedStream = Await http.GetStreamAsync(QrCodeUrl)
-           Me.PictureBox1.Image = Image.FromStream(parsedStream)
+           Dim qrStream = Await http.GetStreamAsync(QrCodeUrl)
+           Me.PictureBox1.Image = Image.FromStream(qrStream)
        Catch ex As Exception
            Me.Label1.Text = $"二维码加载失败：{ex.Message}"
        End Try
